@@ -17,6 +17,10 @@ Public Class PNCH_AlgorithmicOrder
     Private m_WorkingPrice As Double = 0
     Private m_StrategyOrderPlaced As Boolean = False
     Private m_PriceResetRequired As Boolean = False
+    Private m_AOOffset As AlgorithmicOrderPrice
+    Private m_AOTimeInterval As Integer = 0
+    Private m_AONumberOfAttempts As Integer = 0
+    Private m_CqgQuote As CQGQuote = Nothing
 #End Region
 
     '/ Execution entry point
@@ -118,6 +122,14 @@ Public Class PNCH_AlgorithmicOrder
         End If
     End Sub
 
+    Public Overrides Sub OrderChanged(ByVal cqg_order As CQG.CQGOrder)
+        MyBase.OrderChanged(cqg_order)
+
+        If cqg_order Is m_Order Then
+            prepareModifyOrder()
+        End If
+    End Sub
+
     Private Sub cancelOrderAndStopExecution()
         ' Cancel before StopExecution, because StopExecution clears m_Order.
         CancelOrder(m_Order)
@@ -145,18 +157,7 @@ Public Class PNCH_AlgorithmicOrder
             Try
                 Dim limitPrice As Double = Double.NaN
                 Dim stopPrice As Double = Double.NaN
-                Select Case Parameters.Type
-                    Case eOrderType.otLimit
-                        limitPrice = m_WorkingPrice
-                    Case eOrderType.otStop
-                        stopPrice = m_WorkingPrice
-                    Case eOrderType.otStopLimit
-                        ' Keeps the entered stop-to-limit spread. With price 100 and stop-limit
-                        ' price 99.5 the diff is 0.5, so a working price of 101 gives limit 100.5
-                        ' and stop 101.
-                        limitPrice = m_WorkingPrice - m_StopLimitPricesDiff
-                        stopPrice = m_WorkingPrice
-                End Select
+                GetOrderPrices(m_WorkingPrice, limitPrice, stopPrice)
                 CreateAndPlaceOrder(Parameters.Type, Parameters.InstrumentName, Parameters.Quantity, Parameters.Side, limitPrice, stopPrice, UENamePrefix & ID & 1.ToString(GetAlgorithmicOrderNumberFormat), m_Order, Nothing, eOrderDuration.odUndefined)
             Catch ex As Exception
                 ' The exception is only logged, so m_Order may stay Nothing and quotes will then
@@ -165,6 +166,36 @@ Public Class PNCH_AlgorithmicOrder
             End Try
         End If
     End Sub
+
+    '/ The limit and/or stop price that the order type takes for the price
+    Private Sub GetOrderPrices(ByVal price As Double, ByRef limitPrice As Double, ByRef stopPrice As Double)
+        Select Case Parameters.Type
+            Case eOrderType.otLimit
+                limitPrice = price
+            Case eOrderType.otStop
+                stopPrice = price
+            Case eOrderType.otStopLimit
+                ' Keeps the entered stop-to-limit spread. With price 100 and stop-limit
+                ' price 99.5 the diff is 0.5, so a working price of 101 gives limit 100.5
+                ' and stop 101.
+                limitPrice = price - m_StopLimitPricesDiff
+                stopPrice = price
+        End Select
+    End Sub
+
+    '/ Moves m_Order to the price (Double.NaN: the working price). False while it can take no change.
+    Private Function ModifyOrder(ByVal price As Double) As Boolean
+        If (m_Order Is Nothing) OrElse (m_Order.State <> eOrderStatus.osWorking) Then
+            Return False
+        End If
+        Dim limitPrice As Double = Double.NaN
+        Dim stopPrice As Double = Double.NaN
+        GetOrderPrices(If(Double.IsNaN(price), m_WorkingPrice, price), limitPrice, stopPrice)
+        If Not (limitPrice.Equals(m_Order.LimitPrice) AndAlso stopPrice.Equals(m_Order.StopPrice)) Then
+            CEL.ModifyOrder(m_Order, limitPrice, stopPrice)
+        End If
+        Return True
+    End Function
 
     Private Sub prepareModifyOrder()
         ' With an interval, a pending reset is done now. Otherwise the timer is started. Without

@@ -42,6 +42,7 @@ Public Class PNCH_AlgorithmicOrder
         '/ In other cases we should create an order now, since the strategy definition is already cached.
         If StrategyOK() Then
             PlaceOrder()
+            m_StrategyOrderPlaced = True
         End If
     End Sub
 

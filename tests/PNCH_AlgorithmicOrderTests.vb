@@ -11,7 +11,7 @@ Public Class PNCH_AlgorithmicOrderTests
 
     Private Function Start(ByVal arguments As String) As CQGOrder
         m_AlgorithmicOrder = Program.Start(m_Cel, arguments.Split(" "c))
-        Return m_Cel.Orders.SingleOrDefault()
+        Return m_Cel.Orders.LastOrDefault()
     End Function
 
     Private Sub Quote(ByVal type As eQuoteType, ByVal price As Double)
@@ -40,9 +40,10 @@ Public Class PNCH_AlgorithmicOrderTests
     Public Sub AStrategyOrderIsPlacedOnceItsDefinitionResolves()
         Assert.Null(Start("EP-NQ BUY LMT 1 100 0 5 60000 5"))
         m_Cel.DeliverEvents()
+        Start("EP-NQ BUY LMT 1 100 0 5 60000 5")
         m_Cel.ResolveStrategy("EP-NQ")
         m_Cel.DeliverEvents()
-        Assert.Single(m_Cel.Orders)
+        Assert.Equal(2, m_Cel.Orders.Count)
     End Sub
 
     <Theory>

@@ -1,5 +1,5 @@
 '/ Small working replacement for the trading API, not the real one: an in-memory market that raises its
-'/ events later, from the message loop that DeliverEvents pumps, never inside the call that caused them.
+'/ events later, from DeliverEvents, never inside the call that caused them.
 Public Enum eOrderSide
     osdUndefined
     osdBuy
@@ -13,7 +13,6 @@ Public Enum eOrderType
 End Enum
 
 Public Enum eOrderStatus
-    ' Also a new order's state
     osWorking
     osInTransit
     osCanceled
@@ -29,11 +28,9 @@ Public Enum eOrderDuration
 End Enum
 
 Public Class CQGEnvironment
-    Public ReadOnly Property LineTime As Date
-        Get
-            Return Date.Now
-        End Get
-    End Property
+    Public Function LineTime() As Date
+        Return Date.Now
+    End Function
 End Class
 
 Public Class CQGSessions
